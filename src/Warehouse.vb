@@ -36,7 +36,7 @@ Public MustInherit Class Warehouse
     ''' A missing index or setting returns the default. This only reads memory and does not query
     ''' the database.
     ''' </summary>
-    Protected ReadOnly Property ReadConfig(ByVal index As Integer, ByVal configName As String, Optional ByVal [default] As String = "") As String
+    Protected Default ReadOnly Property Item(ByVal index As Integer, ByVal configName As String, Optional ByVal [default] As String = "") As String
         Get
             Dim conf As Dictionary(Of String, String) = Nothing
 
