@@ -163,9 +163,9 @@ Namespace Warehouses
                 ' yyyyMMddHHmmss and ".txt".
                 Dim stockFilePath As String = IO.Path.Combine(Me(configurationIndex, "PATH_DEST", ""), "tmp", String.Concat(Me(configurationIndex, "FILENAME_PREFIX", ""), Format(DateTime.Now, "yyyyMMddHHmmss"), ".txt"))
                 Dim line As String = ""
-                ' The export reads key CSV_SEPARATOR, while ReadFile and the startup log use
-                ' CSV_SEP; each defaults to ";".
-                Dim csvSeparator As String = Me(configurationIndex, "CSV_SEPARATOR", ";")
+                ' The export reads key CSV_SEP, as ReadFile and the startup log do; it defaults
+                ' to ";".
+                Dim csvSeparator As String = Me(configurationIndex, "CSV_SEP", ";")
                 Dim escapeChar As String = Me(configurationIndex, "ESCAPECHAR", "\")
 
                 ' LASTWRITE holds Date.Ticks as text; an empty value falls back to 1 Jan 2000,
@@ -545,10 +545,8 @@ Namespace Warehouses
                             If linkId > 0 Then
                                 'update
                                 Dim uquery As New Update("A01_ART_SAU", Main.SqlHandler, Me(configurationIndex, "AZI", ""), "A01", "_")
-                                ' The update path parses QT_PEZZI with ToInt32, so a value like
-                                ' "2.5" throws here, while the insert path below accepts it as a
-                                ' Double.
-                                uquery.Columns.Add("SUGIA", Convert.ToInt32(arrStock(Stock.QT_PEZZI)))
+                                ' QT_PEZZI is parsed as a Double here, as on the insert path below.
+                                uquery.Columns.Add("SUGIA", Convert.ToDouble(arrStock(Stock.QT_PEZZI)))
                                 uquery.Execute("WHERE RECORD_ID = {0}", linkId)
                             Else
                                 Dim iquery As New Insert("A01_ART_SAU", Main.SqlHandler, Me(configurationIndex, "AZI", ""), "A01", "_")
