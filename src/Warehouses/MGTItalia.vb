@@ -415,7 +415,7 @@ Namespace Warehouses
                                 i.Columns.Add("ARANN", False)
                                 i.Columns.Add("ARINV", DateTime.Now)
                                 i.Columns.Add("ARDES", r("Customer Description").ToString.Trim().Left(100))
-                                i.Columns.Add("ARCDR", $"{r("Customer Product").ToString.Trim()} - {r("Customer Description").ToString.Trim()})".Left(100))
+                                i.Columns.Add("ARCDR", $"{r("Customer Product").ToString.Trim()} - {r("Customer Description").ToString.Trim()}".Left(100))
                                 i.Columns.Add("ARSD2", True)
                                 i.Columns.Add("ARCLA", "CM")
                                 i.Columns.Add("ARUMS", "NR")
@@ -679,9 +679,10 @@ Namespace Warehouses
                                         command.Parameters.AddWithValue("@MRMAG", Me.Item(configurationIndex, "MAG", ""))
 
                                         ' A positive book stock is taken out with the get cause.
-                                        ' For example, book 5 gives a movement of 5 that leaves 0.
-                                        ' MRQTA below is the book quantity itself, not a
-                                        ' difference.
+                                        ' For example, book 5 gives a movement of 5 that leaves 0,
+                                        ' and book -5 one of 5 with the let cause. MRQTA below is
+                                        ' the book quantity's absolute value, and the direction
+                                        ' comes from the cause.
                                         If newQta > 0R Then
                                             command.Parameters.AddWithValue("@MRCAM", Me.Item(configurationIndex, "CAU_GET", Main.ConceptHelper.ReadConfig("STORE_ARTIC_CAU_MAG_PRELIEVO", Me.Item(configurationIndex, "AZI", ""), "")))
                                         Else
@@ -693,7 +694,7 @@ Namespace Warehouses
                                         command.Parameters.AddWithValue("@MRDES", ardes)
                                         command.Parameters.AddWithValue("@MRUMS", "NR")
                                         command.Parameters.AddWithValue("@MRCFQ", 1)
-                                        command.Parameters.AddWithValue("@MRQTA", newQta)
+                                        command.Parameters.AddWithValue("@MRQTA", Math.Abs(newQta))
 
                                         command.Parameters.AddWithValue("@USER", Name)
 
