@@ -9,7 +9,9 @@ Namespace Lorvidor.Core.Environment
         Public Shared Function Split(commandLine As String, prefix As Char) As Dictionary(Of String, String)
             Dim tokens As New List(Of String)
             For Each match As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(commandLine, "(?:""(?:\\.|[^""])*""|\S)+")
-                tokens.Add(Text.RegularExpressions.Regex.Replace(match.Value, "\\(.)|""", "$1"))
+                ' 2n backslashes before a quote stand for n, 2n + 1 for n and a literal quote; other
+                ' backslashes are literal.
+                tokens.Add(Text.RegularExpressions.Regex.Replace(match.Value, "(\\*)""", Function(m) New String("\"c, m.Groups(1).Length \ 2) & If(m.Groups(1).Length Mod 2 = 1, """", "")))
             Next
             Dim pairs As New Dictionary(Of String, String)
             For i = 1 To tokens.Count - 1

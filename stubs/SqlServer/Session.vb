@@ -42,14 +42,22 @@ Friend Class Session
             Dim type As Byte
             Dim payload As Byte() = ReadMessage(type)
             While payload IsNot Nothing
-                Select Case type
-                    Case &H12 : PreLogin()
-                    Case &H10 : If Not Login(payload) Then Exit While
-                    Case &H1 : Batch(payload)
-                    Case &H3 : Rpc(payload)
-                    Case &H6 : WriteDone(TokenDone, DoneAttention, 0, 0) : Send()
-                    Case Else : WriteDone(TokenDone, 0, 0, 0) : Send()
-                End Select
+                Try
+                    Select Case type
+                        Case &H12 : PreLogin()
+                        Case &H10 : If Not Login(payload) Then Exit While
+                        Case &H1 : Batch(payload)
+                        Case &H3 : Rpc(payload)
+                        Case &H6 : WriteDone(TokenDone, DoneAttention, 0, 0) : Send()
+                        Case Else : WriteDone(TokenDone, 0, 0, 0) : Send()
+                    End Select
+                Catch ex As Exception When TypeOf ex IsNot IOException
+                    ' A failed request is a SQL error the client sees; the session goes on.
+                    _buffer.SetLength(0)
+                    WriteError(50000, 16, ex.Message)
+                    WriteDone(TokenDone, DoneError, 0, 0)
+                    Send()
+                End Try
                 payload = ReadMessage(type)
             End While
         Catch ex As IOException
@@ -217,34 +225,26 @@ Friend Class Session
     Private Sub Execute(sql As String, parameters As Dictionary(Of String, Object), procedure As String)
         Dim results As New List(Of (Names As List(Of String), Types As List(Of ColumnType), Rows As List(Of Object())))
         Dim affected As Integer
-        Dim done As Byte = If(procedure Is Nothing, TokenDone, TokenDoneProc)
-        Try
-            SyncLock Gate
-                Using command As SqliteCommand = _database.CreateCommand()
-                    If Not String.IsNullOrEmpty(procedure) Then
-                        command.CommandText = "SELECT BODY FROM SQL_PROCEDURES WHERE NAME = @NAME COLLATE NOCASE"
-                        command.Parameters.AddWithValue("@NAME", procedure)
-                        sql = command.ExecuteScalar()?.ToString()
-                        If sql Is Nothing Then Throw New InvalidOperationException($"Could not find stored procedure '{procedure}'.")
-                    End If
-                    command.CommandText = Server.Translate(sql)
-                    For Each parameter In parameters
-                        command.Parameters.AddWithValue(parameter.Key, parameter.Value)
-                    Next
-                    Using reader As SqliteDataReader = command.ExecuteReader()
-                        Do
-                            If reader.FieldCount > 0 Then results.Add(ReadResult(reader))
-                        Loop While reader.NextResult()
-                        affected = reader.RecordsAffected
-                    End Using
+        SyncLock Gate
+            Using command As SqliteCommand = _database.CreateCommand()
+                If Not String.IsNullOrEmpty(procedure) Then
+                    command.CommandText = "SELECT BODY FROM SQL_PROCEDURES WHERE NAME = @NAME COLLATE NOCASE"
+                    command.Parameters.AddWithValue("@NAME", procedure)
+                    sql = command.ExecuteScalar()?.ToString()
+                    If sql Is Nothing Then Throw New InvalidOperationException($"Could not find stored procedure '{procedure}'.")
+                End If
+                command.CommandText = Server.Translate(sql)
+                For Each parameter In parameters
+                    command.Parameters.AddWithValue(parameter.Key, parameter.Value)
+                Next
+                Using reader As SqliteDataReader = command.ExecuteReader()
+                    Do
+                        If reader.FieldCount > 0 Then results.Add(ReadResult(reader))
+                    Loop While reader.NextResult()
+                    affected = reader.RecordsAffected
                 End Using
-            End SyncLock
-        Catch ex As Exception
-            WriteError(50000, 16, ex.Message)
-            WriteDone(done, DoneError, 0, 0)
-            Send()
-            Return
-        End Try
+            End Using
+        End SyncLock
         For Each result In results
             WriteResult(result.Names, result.Types, result.Rows)
             ' 0xC1: a SELECT, whose count is not taken as rows affected.
@@ -254,7 +254,7 @@ Friend Class Session
             _out.Write(CByte(&H79))
             _out.Write(0)
         End If
-        WriteDone(done, If(affected >= 0, DoneCount, 0US), 0, Math.Max(affected, 0))
+        WriteDone(If(procedure Is Nothing, TokenDone, TokenDoneProc), If(affected >= 0, DoneCount, 0US), 0, Math.Max(affected, 0))
         Send()
     End Sub
 
