@@ -51,7 +51,6 @@ Module Main
             Dim connection As New SqlClient.Connection(ConnectionString) With {.Timeout = 0}
 
             SqlHandler = New Lorvidor.Database.SqlClient.Handler(Log, connection) With {.RaiseError = True}
-            SqlHandler = New Lorvidor.Database.SqlClient.Handler(Log, connection)
             ' Warehouse constructors read ConnectionString, SqlHandler and Log, so all three must
             ' be set before the scheduler is created.
             ConceptHelper = New Database.Helper(SqlHandler)

@@ -86,6 +86,13 @@ Public Class KardexTests
         _db.Run()
         Assert.Equal(lastWrite, _db.Setting("AUTOSTOREREADER_Kardex_01_LASTWRITE", ""))
         Assert.Empty(Directory.GetFiles(_out))
+
+        ' A query that fails (a firm with no article table) is an error, not an export that found
+        ' nothing.
+        _db.Setting("AUTOSTOREREADER_Kardex_01_AZI", "", "B01")
+        Dim output = _db.Run().Output
+        Assert.Contains("Kardex warehouse plugin - Error on writing to automated warehouse", output)
+        Assert.DoesNotContain("Kardex warehouse plugin executed.", output)
     End Sub
 
     <Fact>

@@ -479,10 +479,10 @@ Namespace Warehouses
                     ' setting of "||" splits on "|".
                     arrStock = line.Trim().Split(Me(configurationIndex, "CSV_SEP", ";").ToCharArray()(0))
 
-                    ' Or evaluates both sides, so a line with fewer than eight fields throws here,
-                    ' and the catch below ends the rest of this file. The header row is recognised
-                    ' by its first field being the literal "MAGA".
-                    If arrStock(Stock.MAGA) = "MAGA" Or arrStock(Stock.ARTI).Trim() = "" Then
+                    ' A blank or short line (fewer fields than QT_PEZZI needs) is skipped, and the
+                    ' rest of the file is still read. The header row is recognised by its first
+                    ' field being the literal "MAGA".
+                    If arrStock.Length <= Stock.QT_PEZZI OrElse arrStock(Stock.MAGA) = "MAGA" OrElse arrStock(Stock.ARTI).Trim() = "" Then
                         Continue For
                     Else
                         'check if ubi exist
