@@ -18,12 +18,12 @@ Namespace Warehouses
         Public Sub New(name As String)
             MyBase.New(name)
 
-            Dim checkResult As Boolean
+            Dim configurationAlert As Boolean
             ' Configurations use indexes 1 to 99 and must be contiguous: scanning stops at the
             ' first index whose AZI is empty.
             For i = 1 To 99
                 If Me(i, "AZI", "").Length > 0 Then
-                    Log.Information(New Lorvidor.Core.Diagnostics.Log.Message(String.Format("{0} Warehouse Plugin Configuration", WarehouseName)).
+                    Log.Information(New Message(String.Format("{0} Warehouse Plugin Configuration", WarehouseName)).
                               Append("warehouse plugin prefix", PluginPrefix).
                               Append("configuration index", i.ToString("00")).
                               Append("firm (AZI)", Me(i, "AZI", "")).
@@ -39,45 +39,45 @@ Namespace Warehouses
                               Append("csv separator (CSV_SEP)", Me(i, "CSV_SEP", ";")).
                               Append("csv escape char (ESCAPECHAR)", Me(i, "ESCAPECHAR", "\")))
 
-                    checkResult = False
+                    configurationAlert = False
                     If Me(i, "AZI", "").Length = 0 Then
                         Log.Alert(New Message("Firm not configured.").Append("parameter", "AZI"))
-                        checkResult = True
+                        configurationAlert = True
                     End If
                     If Me(i, "MAC", "").Length = 0 Then
                         Log.Alert(New Message("Warehouse machine not configured.").Append("parameter", "MAC"))
-                        checkResult = True
+                        configurationAlert = True
                     End If
                     If Me(i, "MAG", "").Length = 0 Then
                         Log.Alert(New Message("Store not configured.").Append("parameter", "MAG"))
-                        checkResult = True
+                        configurationAlert = True
                     End If
                     ' WRITE and READ must be integers: "0" is off, any other number such as "2" is
                     ' on, and text like "yes" throws here.
                     If Convert.ToBoolean(Convert.ToInt32(Me(i, "WRITE", "0"))) Then
                         If Me(i, "PATH_DEST", "").Length = 0 Then
                             Log.Alert(New Message("Destination folder not configured.").Append("parameter", "PATH_DEST"))
-                            checkResult = True
+                            configurationAlert = True
                         End If
                         If Me(i, "FILENAME_PREFIX", "").Length = 0 Then
                             Log.Alert(New Message("Prefix articles filename not configured.").Append("parameter", "FILENAME_PREFIX"))
-                            checkResult = True
+                            configurationAlert = True
                         End If
                     End If
                     If Convert.ToBoolean(Convert.ToInt32(Me(i, "READ", "0"))) Then
                         If Me(i, "PATH_SRC", "").Length = 0 Then
                             Log.Alert(New Message("Source folder not configured.").Append("parameter", "PATH_SRC"))
-                            checkResult = True
+                            configurationAlert = True
                         End If
                         If Me(i, "FILE_FILTER", "").Length = 0 Then
                             Log.Alert(New Message("File filter not configured.").Append("parameter", "FILE_FILTER"))
-                            checkResult = True
+                            configurationAlert = True
                         End If
                     End If
 
                     ' Every scanned index gets an entry, so Execute can tell an invalid
                     ' configuration from the end of the list.
-                    If checkResult Then
+                    If configurationAlert Then
                         _configurationCheck.Add(i, False)
                     Else
                         _configurationCheck.Add(i, True)
@@ -154,14 +154,14 @@ Namespace Warehouses
             Try
                 ' Taken before the query runs and saved as LASTWRITE, so articles changed while
                 ' the export is running are picked up again next time.
-                Dim nowTicks As Date = Now
-                Dim lastWriteTicks As Date = New Date(0)
+                Dim syncTime As Date = Now
+                Dim lastWrite As Date = New Date(0)
 
                 Dim writingCount As Integer = 0
                 ' The file is built in PATH_DEST\tmp and moved out only when complete, so the
                 ' machine never sees a partial file. Its name is FILENAME_PREFIX followed by
                 ' yyyyMMddHHmmss and ".txt".
-                Dim stockFilePath As String = IO.Path.Combine(Me(configurationIndex, "PATH_DEST", ""), "tmp", String.Concat(Me(configurationIndex, "FILENAME_PREFIX", ""), Format(DateTime.Now, "yyyyMMddHHmmss"), ".txt"))
+                Dim articlesFilePath As String = IO.Path.Combine(Me(configurationIndex, "PATH_DEST", ""), "tmp", String.Concat(Me(configurationIndex, "FILENAME_PREFIX", ""), Format(DateTime.Now, "yyyyMMddHHmmss"), ".txt"))
                 Dim line As String = ""
                 ' The export reads key CSV_SEP, as ReadFile and the startup log do; it defaults
                 ' to ";".
@@ -172,9 +172,9 @@ Namespace Warehouses
                 ' whose ticks are 630822816000000000.
                 If Me(configurationIndex, "LASTWRITE", "").Trim().Length > 0 Then
                     'get last write
-                    lastWriteTicks = New Date(Convert.ToInt64(Me(configurationIndex, "LASTWRITE", "")))
+                    lastWrite = New Date(Convert.ToInt64(Me(configurationIndex, "LASTWRITE", "")))
                 Else
-                    lastWriteTicks = New Date(2000, 1, 1)
+                    lastWrite = New Date(2000, 1, 1)
                 End If
 
 
@@ -209,8 +209,8 @@ Namespace Warehouses
                         sqlcmd.Parameters.AddWithValue("@ARMAA", "S")
                         sqlcmd.Parameters.AddWithValue("@ARANN", 0)
                         sqlcmd.Parameters.AddWithValue("@AROBS", 0)
-                        sqlcmd.Parameters.AddWithValue("@DTMDF", lastWriteTicks)
-                        sqlcmd.Parameters.AddWithValue("@DTINS", lastWriteTicks)
+                        sqlcmd.Parameters.AddWithValue("@DTMDF", lastWrite)
+                        sqlcmd.Parameters.AddWithValue("@DTINS", lastWrite)
                         sqlcmd.AddArrayParameters("@ARCLA", Me(configurationIndex, "CLASS_FILTER", "").Split(",".ToCharArray))
 
                         resultTable = Main.SqlHandler.FillDataTable(sqlcmd)
@@ -334,7 +334,7 @@ Namespace Warehouses
 
                             ' The file is created by the first append; every field ends with the
                             ' separator, so each line has a trailing separator before the CRLF.
-                            File.AppendAllText(stockFilePath, line)
+                            File.AppendAllText(articlesFilePath, line)
 
                             writingCount += 1
                         End If
@@ -345,11 +345,11 @@ Namespace Warehouses
                     If writingCount > 0 Then
                         ' Only moved when something was written; if every row was skipped, no tmp
                         ' file exists.
-                        File.Move(stockFilePath, Path.Combine(Me(configurationIndex, "PATH_DEST", ""), Path.GetFileName(stockFilePath)))
+                        File.Move(articlesFilePath, Path.Combine(Me(configurationIndex, "PATH_DEST", ""), Path.GetFileName(articlesFilePath)))
                     End If
 
                     'update lastwrite in config
-                    UpdateConfig(configurationIndex, "LASTWRITE", nowTicks.Ticks.ToString)
+                    UpdateConfig(configurationIndex, "LASTWRITE", syncTime.Ticks.ToString)
 
                 End If
 
