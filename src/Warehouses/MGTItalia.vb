@@ -405,29 +405,29 @@ Namespace Warehouses
 
                             ' INSERT ART_ICO 
                             If cdart.Length = 0 Then
-                                Dim i As Lorvidor.Concept.Database.SqlBuilder.Insert = New Lorvidor.Concept.Database.SqlBuilder.Insert("A01_ART_ICO", Main.SqlHandler, Me.Item(configurationIndex, "AZI", ""), "A01", "_")
+                                Dim articleInsert As Lorvidor.Concept.Database.SqlBuilder.Insert = New Lorvidor.Concept.Database.SqlBuilder.Insert("A01_ART_ICO", Main.SqlHandler, Me.Item(configurationIndex, "AZI", ""), "A01", "_")
                                 ' Text is cut to 50 and 100 characters. The same cut product code
                                 ' keys the article, its supplier link, its code and its
                                 ' translations.
-                                i.Columns.Add("CDART", r("Customer Product").ToString.Trim().Left(50))
-                                i.Columns.Add("USINS", Name)
-                                i.Columns.Add("DTINS", DateTime.Now)
-                                i.Columns.Add("ARANN", False)
-                                i.Columns.Add("ARINV", DateTime.Now)
-                                i.Columns.Add("ARDES", r("Customer Description").ToString.Trim().Left(100))
-                                i.Columns.Add("ARCDR", $"{r("Customer Product").ToString.Trim()} - {r("Customer Description").ToString.Trim()}".Left(100))
-                                i.Columns.Add("ARSD2", True)
-                                i.Columns.Add("ARCLA", "CM")
-                                i.Columns.Add("ARUMS", "NR")
-                                i.Columns.Add("ARUM2", "NR")
-                                i.Columns.Add("ARUMP", "NR")
-                                i.Columns.Add("ARCOE", 1)
-                                i.Columns.Add("ARCOP", 1)
-                                i.Columns.Add("ARMAG", 1)
-                                i.Columns.Add("ARMAA", "S")
-                                i.Columns.Add("ARTPG", "CO")
-                                i.Columns.Add("ARIVA", "022")
-                                i.Execute()
+                                articleInsert.Columns.Add("CDART", r("Customer Product").ToString.Trim().Left(50))
+                                articleInsert.Columns.Add("USINS", Name)
+                                articleInsert.Columns.Add("DTINS", DateTime.Now)
+                                articleInsert.Columns.Add("ARANN", False)
+                                articleInsert.Columns.Add("ARINV", DateTime.Now)
+                                articleInsert.Columns.Add("ARDES", r("Customer Description").ToString.Trim().Left(100))
+                                articleInsert.Columns.Add("ARCDR", $"{r("Customer Product").ToString.Trim()} - {r("Customer Description").ToString.Trim()}".Left(100))
+                                articleInsert.Columns.Add("ARSD2", True)
+                                articleInsert.Columns.Add("ARCLA", "CM")
+                                articleInsert.Columns.Add("ARUMS", "NR")
+                                articleInsert.Columns.Add("ARUM2", "NR")
+                                articleInsert.Columns.Add("ARUMP", "NR")
+                                articleInsert.Columns.Add("ARCOE", 1)
+                                articleInsert.Columns.Add("ARCOP", 1)
+                                articleInsert.Columns.Add("ARMAG", 1)
+                                articleInsert.Columns.Add("ARMAA", "S")
+                                articleInsert.Columns.Add("ARTPG", "CO")
+                                articleInsert.Columns.Add("ARIVA", "022")
+                                articleInsert.Execute()
 
                                 syncArtRes += 1
 
@@ -447,27 +447,27 @@ Namespace Warehouses
                                     Dim con As String = If(q.ExecuteScalar(Me.Item(configurationIndex, "AZI", "")), "").ToString
 
                                     If con.Length > 0 Then
-                                        Dim i2 As Lorvidor.Concept.Database.SqlBuilder.Insert = New Lorvidor.Concept.Database.SqlBuilder.Insert("A01_ART_FOR", Main.SqlHandler, Me.Item(configurationIndex, "AZI", ""), "A01", "_")
-                                        i2.Columns.Add("CDART", r("Customer Product").ToString.Trim().Left(50))
-                                        i2.Columns.Add("CDCON", con)
-                                        i2.Columns.Add("USINS", Name)
-                                        i2.Columns.Add("DTINS", DateTime.Now)
-                                        i2.Columns.Add("AFABI", True)
-                                        i2.Execute()
+                                        Dim supplierInsert As Lorvidor.Concept.Database.SqlBuilder.Insert = New Lorvidor.Concept.Database.SqlBuilder.Insert("A01_ART_FOR", Main.SqlHandler, Me.Item(configurationIndex, "AZI", ""), "A01", "_")
+                                        supplierInsert.Columns.Add("CDART", r("Customer Product").ToString.Trim().Left(50))
+                                        supplierInsert.Columns.Add("CDCON", con)
+                                        supplierInsert.Columns.Add("USINS", Name)
+                                        supplierInsert.Columns.Add("DTINS", DateTime.Now)
+                                        supplierInsert.Columns.Add("AFABI", True)
+                                        supplierInsert.Execute()
                                     End If
                                 End If
 
                                 ' INSERT CODES
-                                Dim i1 As Lorvidor.Concept.Database.SqlBuilder.Insert = New Lorvidor.Concept.Database.SqlBuilder.Insert("A01_ART_COD", Main.SqlHandler, Me.Item(configurationIndex, "AZI", ""), "A01", "_")
-                                i1.Columns.Add("CDART", r("Customer Product").ToString.Trim().Left(50))
-                                i1.Columns.Add("CDCOD", r("Product info").ToString.Trim().Left(50))
-                                i1.Columns.Add("USINS", Name)
-                                i1.Columns.Add("DTINS", DateTime.Now)
-                                i1.Columns.Add("COTIP", "I")
-                                i1.Columns.Add("COTPC", "PER")
-                                i1.Columns.Add("COCON", "")
-                                i1.Columns.Add("CODES", r("Customer Description").ToString.Trim().Left(100))
-                                i1.Execute()
+                                Dim codeInsert As Lorvidor.Concept.Database.SqlBuilder.Insert = New Lorvidor.Concept.Database.SqlBuilder.Insert("A01_ART_COD", Main.SqlHandler, Me.Item(configurationIndex, "AZI", ""), "A01", "_")
+                                codeInsert.Columns.Add("CDART", r("Customer Product").ToString.Trim().Left(50))
+                                codeInsert.Columns.Add("CDCOD", r("Product info").ToString.Trim().Left(50))
+                                codeInsert.Columns.Add("USINS", Name)
+                                codeInsert.Columns.Add("DTINS", DateTime.Now)
+                                codeInsert.Columns.Add("COTIP", "I")
+                                codeInsert.Columns.Add("COTPC", "PER")
+                                codeInsert.Columns.Add("COCON", "")
+                                codeInsert.Columns.Add("CODES", r("Customer Description").ToString.Trim().Left(100))
+                                codeInsert.Execute()
                             End If
 
                             'Check Art Sal Quantity
