@@ -71,7 +71,7 @@ Public Class Scheduler
                 Dim start As Date = DateTime.Now
                 warehouse.Execute()
                 result += 1
-                Dim elapsed As TimeSpan = TimeSpan.FromSeconds(DateTime.Now.Subtract(start).TotalSeconds)
+                Dim elapsed As TimeSpan = DateTime.Now.Subtract(start)
                 Main.Log.Debug(New Core.Diagnostics.Log.Message("Warehouse plugin executed").Append("warehouse", warehouse.Name).Append(elapsed))
             Next
         Catch ex As Exception

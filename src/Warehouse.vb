@@ -99,9 +99,9 @@ Public MustInherit Class Warehouse
                             Dim key As String = reader("KEYCF").ToString
                             ' The index is the two digits after the prefix, so
                             ' "AUTOSTOREREADER_A_07_Host" gives 7.
-                            Dim index As Integer = Convert.ToInt32(key.Substring(("AUTOSTOREREADER_" + Me._Name + "_").Length, 2))
+                            Dim index As Integer = Convert.ToInt32(key.Substring((PluginPrefix + "_").Length, 2))
                             ' "00_" only supplies the length of the two digits and the underscore.
-                            Dim configName As String = key.Substring(("AUTOSTOREREADER_" + Me._Name + "_00_").Length)
+                            Dim configName As String = key.Substring((PluginPrefix + "_00_").Length)
 
                             If index <> lastIndex Then
                                 cf = New Dictionary(Of String, String) From {
